@@ -45,7 +45,7 @@ Public Class Mydb
         Left_Outer_Join
         Right_Outer_Join
     End Enum
-    Private JoinTypelst As String() = {"Inner Join", "Outer Join", "Left Outer Join", "Right Outer Join"}
+    Private JoinTypelst As String() = {"Inner Join", "Full Outer Join", "Left Outer Join", "Right Outer Join"}
     Private Collationlst As String() = {"Arabic_CI_AS", "Latin1_General_CI_AS", "Latin1_General_CI_AI"}
 #End Region
 
@@ -126,9 +126,6 @@ Public Class Mydb
             myCommand.ExecuteNonQuery()
             myCommand.CommandText = "sp_detach_db @dbname = N'" & Dbname & "', @skipchecks='true'"
             myCommand.ExecuteNonQuery()
-
-            myCommand.CommandText = "ALTER DATABASE YourDB SET MULTI_USER"
-            myCommand.ExecuteNonQuery()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -169,7 +166,7 @@ Public Class Mydb
         myCommand.CommandText = sql
 
         myConnection.Close()
-        If Detachdb("phonebook", "localhost", "", "") Then
+        If Detachdb(Dbname, Server, Username, Pass) Then
             Try
                 myCommand.Connection = GetConnection(Server, Username, Pass)
                 myCommand.ExecuteNonQuery()
@@ -195,10 +192,10 @@ Public Class Mydb
     Public Function CreateDatabase(ByVal dbName As String, ByVal dbFileLocation As String, ByVal dbCollation As Collation, ByVal Server As String, ByVal Username As String, ByVal Pass As String) As Boolean
         Dim myCommand As New SqlCommand
         Dim sql As String = "CREATE DATABASE " & dbName _
-                            & " ON PRIMARY( NAME = " & dbName & "_PrimaryDataFile,  " _
+                            & " ON PRIMARY( NAME = " & dbName & ",  " _
                             & "FILENAME = '" & dbFileLocation & "\" & dbName & ".mdf' )" _
                             & "LOG ON ( " _
-                            & " NAME = " & dbName & "_LogFile,  FILENAME = '" & dbFileLocation _
+                            & " NAME = " & dbName & "_log,  FILENAME = '" & dbFileLocation _
                             & "\" & dbName & "_log.ldf' )" _
                             & "COLLATE " & Collationlst(dbCollation) & ";"
 
@@ -372,7 +369,7 @@ Public Class Mydb
         myDataAdapter.Fill(BufferTable)
 
         If BufferTable.Rows.Count > 0 Then
-            Return BufferTable.Rows(0).Item(0)
+            Return BufferTable.Rows(0).Item(0).ToString
         End If
 
     End Function
@@ -626,6 +623,7 @@ Public Class Mydb
         Dim FieldStr, Tic, Where, strGroupBy, Orderstr, AllCountSQL As String
         Dim MySQL As New DataTable
         Dim FieldsNom As String
+        Dim tblFirst As String = Split(tblName, " ")(0)     'a join's first table
 
         Tic = ""
         myDataAdapter.SelectCommand = New SqlClient.SqlCommand
@@ -644,7 +642,7 @@ Public Class Mydb
             Return myTable
         End If
 
-        If Not (TableExist(tblName)) Then
+        If Not (TableExist(tblFirst)) Then
             If ClassErrorMsg = True Then
                 MsgBox("Wrong table name .", MsgBoxStyle.Information)
             End If
@@ -652,7 +650,7 @@ Public Class Mydb
         End If
 
         'zamani k az * estefade nashavad oon ra be field ha tabdil mikonad
-        If Fields = "*" Or Fields = "" Then
+        If (Fields = "*" Or Fields = "") And tblFirst = tblName Then
             For Each gettableFieldsitem As String In GettableFields(tblName)
                 FieldStr = FieldStr & Tic & gettableFieldsitem
                 Tic = " , "
@@ -675,16 +673,16 @@ Public Class Mydb
         End If
 
         If OrderBy = "" Then
-            If GetIdentityField(tblName).Length > 0 Then
-                Orderstr = " ORDER BY " & GetIdentityField(tblName)
+            If GetIdentityField(tblFirst).Length > 0 Then
+                Orderstr = " ORDER BY " & tblFirst & "." & GetIdentityField(tblFirst)
             Else
-                If GetPrimaryField(tblName).Length > 0 Then
-                    Orderstr = " ORDER BY " & GetPrimaryField(tblName)(0)
+                If GetPrimaryField(tblFirst)(0) <> "" Then
+                    Orderstr = " ORDER BY " & tblFirst & "." & GetPrimaryField(tblFirst)(0)
                 Else
-                    If GetIdentityField(tblName).Length > 0 Then
-                        Orderstr = " ORDER BY " & GetIdentityField(tblName)(0)
+                    If GetIdentityField(tblFirst).Length > 0 Then
+                        Orderstr = " ORDER BY " & GetIdentityField(tblFirst)(0)
                     Else
-                        Orderstr = " ORDER BY " & GetPrimaryField(tblName)(0)
+                        Orderstr = " ORDER BY " & GetPrimaryField(tblFirst)(0)
                     End If
                 End If
 
@@ -717,14 +715,14 @@ Public Class Mydb
 
         Else
 
-            AllCountSQL = "SELECT nom = ROW_NUMBER() OVER (" & Orderstr & "), " & FieldStr & " FROM " & tblName & Where
+            AllCountSQL = "SELECT nom = ROW_NUMBER() OVER (" & Orderstr & "), " & FieldStr & " FROM " & tblName & Where & strGroupBy
 
-            FieldsNom = "SELECT " & IIf(ShowRowNom, "nom , ", "") & FieldStr & _
+            FieldsNom = "SELECT " & IIf(ShowRowNom, "nom , ", "") & Regex.Replace(FieldStr, "[^,]*\bAS\s+|\w+\.", "", RegexOptions.IgnoreCase) & _
             " FROM (" & AllCountSQL & ")AS TMP" & _
             " WHERE (nom between " & Limit & ")"
 
             'All count setence
-            AllCountSQL = "SELECT COUNT(" & GettableFields(tblName)(0) & ")From " & tblName & Where & ";"
+            AllCountSQL = "SELECT COUNT(" & tblFirst & "." & GettableFields(tblFirst)(0) & ")From " & tblName & Where & ";"
 
         End If
 
@@ -808,7 +806,7 @@ Public Class Mydb
     Function SelectByJoin(ByVal tblFrom As String, ByVal Type As JoinType, ByVal tblTo As String, ByVal OnKey As String, ByVal Fields As String, ByVal Args As String, ByVal Limit As String, ByVal OrderBy As String) As DataTable
         Dim SelectstrFrom As String = ""
 
-        SelectstrFrom = tblFrom & " " & JoinTypelst(Type) & tblTo & " ON " & OnKey
+        SelectstrFrom = tblFrom & " " & JoinTypelst(Type) & " " & tblTo & " ON " & OnKey
 
         Return PublicSelect(SelectstrFrom, Fields, Args, "", "", Limit, OrderBy)
 
@@ -859,7 +857,7 @@ Public Class Mydb
                 ShowRowNom = False
                 MyTable = SelectFrom(tblName, " IDENT_CURRENT('" & tblName & "')", "", "")
                 ShowRowNom = ret
-                If MyTable.Rows.Count > 0 Then
+                If MyTable.Rows.Count > 0 AndAlso Not IsDBNull(MyTable.Rows(0).Item(0)) Then
                     LastID = MyTable.Rows(0).Item(0)
                 End If
             End If

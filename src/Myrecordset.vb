@@ -162,6 +162,7 @@ Public Class Myrecordset
 
     Public Function MoveFirst() As Boolean
         Bind.MoveFirst()
+        Return Bind.Count > 0
 
     End Function
     Public Function MovePrevious() As Boolean
@@ -169,6 +170,7 @@ Public Class Myrecordset
             Return False
         Else
             Bind.MovePrevious()
+            Return True
 
         End If
     End Function
@@ -177,15 +179,17 @@ Public Class Myrecordset
             Return False
         Else
             Bind.MoveNext()
+            Return True
         End If
     End Function
     Public Function MoveLast() As Boolean
         Bind.MoveLast()
+        Return Bind.Count > 0
 
     End Function
 
     Public Function Delete() As Boolean
-        If Bind.Count > 0 Then Delete(Bind.Position)
+        If Bind.Count > 0 Then Return Delete(Bind.Position)
 
     End Function
     Public Function Delete(ByVal Group As String) As Boolean
@@ -198,7 +202,7 @@ Public Class Myrecordset
         Dim MyNum As Integer = groups.Length
         If Bind.Count < MyNum Then Exit Function
         If IsUpdateable = False Then Exit Function
-        Array.Sort(groups)
+        Array.Sort(groups, Function(a, b) CInt(a).CompareTo(CInt(b)))
         Try
 
             For i As Integer = MyNum - 1 To 0 Step -1
@@ -206,8 +210,8 @@ Public Class Myrecordset
                 currVal = ""
 
                 For j As Integer = 0 To dt.Columns.Count - 1
-                    If dt.Rows(Int(groups(i)))(j).ToString <> "" Then
-                        currVal = currVal & MyFid & dt.Columns(j).ColumnName & "=N'" & Replace(dt.Rows(Int(groups(i)))(j).ToString, "'", "''") & "'"
+                    If Bind(Int(groups(i)))(j).ToString <> "" Then
+                        currVal = currVal & MyFid & dt.Columns(j).ColumnName & "=N'" & Replace(Bind(Int(groups(i)))(j).ToString, "'", "''") & "'"
                         MyFid = " AND "
                     End If
                 Next
