@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds the library and its tests and runs them under Xvfb against the SQL Server stand-in (stubs/SqlServer).
-set -eu
+set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -v q -nologo tests/MydbDll.Tests.vbproj
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
