@@ -80,7 +80,8 @@ Module Program
                     Send(s, w.ToArray())
                 Loop
             End Using
-        Catch ex As IOException
+        Catch ex As Exception
+            Console.WriteLine("Connection closed: " & ex.Message)
         End Try
     End Sub
 
