@@ -26,11 +26,7 @@ Public Class MydbTests
         Dim t = db.SelectFrom("person")
         Assert.Equal("1,2", Column(t, "id"))
         Assert.Equal("Ann,x", Column(t, "name"))
-        Dim k As New MyTable
-        k.AddColumn("code", SqlDbType.NVarChar, False, "10", False)
-        k.AddColumn("n", SqlDbType.Int)
-        k.SetPrimaryKey("code")
-        Assert.True(db.CreateTable(dbName, "coded", k.Getlist))
+        Coded()
         Assert.Equal(1, db.InsertINTO("coded", Fields("code", "b", "n", 1)))
         Assert.Equal(0, db.InsertINTO("coded", Fields("code", "B", "n", 2)))
     End Sub
@@ -38,10 +34,7 @@ Public Class MydbTests
     <Fact>
     Public Sub TableInformation()
         People(db, dbName)
-        Dim k As New MyTable
-        k.AddColumn("code", SqlDbType.NVarChar, False, "10", False)
-        k.SetPrimaryKey("code")
-        Assert.True(db.CreateTable(dbName, "coded", k.Getlist))
+        Coded()
         Assert.True(db.TableExist("Person"))
         Assert.False(db.TableExist("nosuch"))
         Assert.Equal({"id", "name", "city"}, db.GettableFields("person"))
@@ -54,10 +47,7 @@ Public Class MydbTests
     Public Sub Insert_GivesLastId_AlsoWithoutIdentity()
         People(db, dbName, "Ann", "Oslo", "Bob", "Rome")
         Assert.Equal(2L, db.GetLastID())
-        Dim k As New MyTable
-        k.AddColumn("code", SqlDbType.NVarChar, False, "10", False)
-        k.SetPrimaryKey("code")
-        Assert.True(db.CreateTable(dbName, "coded", k.Getlist))
+        Coded()
         Assert.Equal(1, db.InsertINTO("coded", Fields("code", "b")))
         Assert.Equal(1, db.InsertINTO("coded", Fields("code", "a")))
         Assert.Equal("a,b", Column(db.SelectFrom("coded"), "code"))
@@ -105,6 +95,15 @@ Public Class MydbTests
         Assert.Equal(4, db.SelectByJoin("person", Mydb.JoinType.Left_Outer_Join, "phone", "person.id = phone.person_id").Rows.Count)
         Assert.Equal(3, db.SelectByJoin("person", Mydb.JoinType.Right_Outer_Join, "phone", "person.id = phone.person_id").Rows.Count)
         Assert.Equal(4, db.SelectByJoin("person", Mydb.JoinType.Outer_Join, "phone", "person.id = phone.person_id").Rows.Count)
+    End Sub
+
+    ' coded(code text key, n), with no identity column.
+    Private Sub Coded()
+        Dim k As New MyTable
+        k.AddColumn("code", SqlDbType.NVarChar, False, "10", False)
+        k.AddColumn("n", SqlDbType.Int)
+        k.SetPrimaryKey("code")
+        Assert.True(db.CreateTable(dbName, "coded", k.Getlist))
     End Sub
 
     Private Function PhoneTable() As MyTable

@@ -46,6 +46,10 @@ Module Engine
         Return Dbs(db)
     End Function
 
+    Private Sub IsNew(db As String)
+        If Dbs.ContainsKey(db) Then Throw New SqlError(1801, "Database '" & db & "' already exists. Choose a different database name.")
+    End Sub
+
     Private Function NotFound(db As String) As String
         Return "Database '" & db & "' does not exist. Make sure that the name is entered correctly."
     End Function
@@ -146,7 +150,7 @@ Module Engine
         If m.Success Then
             Dim db = m.Groups(1).Value
             Dim file = If(m.Groups(3).Success, FilePath(m.Groups(3).Value), Path.Combine(Folder, db & ".mdf"))
-            If Dbs.ContainsKey(db) Then Throw New SqlError(1801, "Database '" & db & "' already exists. Choose a different database name.")
+            IsNew(db)
             If Not Directory.Exists(Path.GetDirectoryName(file)) Then Throw New SqlError(5133, "Directory lookup for the file """ & file & """ failed with the operating system error 2(The system cannot find the file specified.).")
             If IO.File.Exists(file) Then Throw New SqlError(5170, "Cannot create file '" & file & "' because it already exists.")
             Using c = OpenFile(file)
@@ -171,7 +175,7 @@ Module Engine
         m = Regex.Match(sql, "^(?:EXEC\s+)?sp_attach_db\s+@dbname\s*=\s*N?'([^']*)'\s*,\s*@filename1\s*=\s*N?'([^']*)'", Opt)
         If m.Success Then
             Dim db = m.Groups(1).Value, file = FilePath(m.Groups(2).Value)
-            If Dbs.ContainsKey(db) Then Throw New SqlError(1801, "Database '" & db & "' already exists. Choose a different database name.")
+            IsNew(db)
             If Not IO.File.Exists(file) Then Throw New SqlError(5120, "Unable to open the physical file """ & file & """. Operating system error 2: ""2(The system cannot find the file specified.)"".")
             Dbs(db) = file : Save()
             Return True

@@ -104,7 +104,8 @@ Module Program
     Private Sub Rpc(b As Byte(), sess As Session, w As Tds)
         Dim r As New BinaryReader(New MemoryStream(b), Encoding.Unicode)
         r.BaseStream.Position = r.ReadInt32()
-        If r.ReadUInt16() = &HFFFF Then r.ReadUInt16() Else r.BaseStream.Position -= 2 : r.ReadChars(r.ReadUInt16())
+        Dim procName = r.ReadUInt16()
+        If procName = &HFFFF Then r.ReadUInt16() Else r.ReadChars(procName)
         r.ReadUInt16()
         Dim values As New List(Of Object), names As New List(Of String)
         While r.BaseStream.Position < b.Length
