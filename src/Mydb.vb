@@ -62,6 +62,7 @@ Public Class Mydb
             Server = "localhost"
         End If
 
+        myConnection.Close()
         myConnection.ConnectionString = "Server=" & Server & ";Database=" & Dbname & windowsAuth
 
         Try
@@ -104,6 +105,7 @@ Public Class Mydb
         Try
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -126,6 +128,7 @@ Public Class Mydb
             myCommand.ExecuteNonQuery()
             myCommand.CommandText = "sp_detach_db @dbname = N'" & Dbname & "', @skipchecks='true'"
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -145,6 +148,7 @@ Public Class Mydb
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.CommandText = "BACKUP DATABASE " & Dbname & " TO DISK =N'" & toFilename & ".bak'"
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -170,6 +174,7 @@ Public Class Mydb
             Try
                 myCommand.Connection = GetConnection(Server, Username, Pass)
                 myCommand.ExecuteNonQuery()
+                myCommand.Connection.Close()
                 Return True
             Catch ex As SqlException
                 If ClassErrorMsg Then
@@ -205,6 +210,7 @@ Public Class Mydb
         Try
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -226,6 +232,7 @@ Public Class Mydb
         Try
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -247,6 +254,7 @@ Public Class Mydb
         Try
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -271,11 +279,13 @@ Public Class Mydb
                                   "CREATE", _
                                   "OPEN", _
                                   "BEGIN", _
-                                  "DECLARE"}
+                                  "DECLARE", _
+                                  "UPDATE", _
+                                  ";"}
         Dim str As String
         IS_SQLSafe = True
         For Each str In ArgStr
-            If Not InStr(strSQL, str, CompareMethod.Binary) = 0 Then
+            If Not InStr(strSQL, str, CompareMethod.Text) = 0 Then
                 IS_SQLSafe = False
                 Exit Function
             End If
@@ -296,6 +306,7 @@ Public Class Mydb
         Try
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch myerror As SqlException
             If ClassErrorMsg Then
@@ -456,6 +467,7 @@ Public Class Mydb
         Try
             myCommand.Connection = GetConnection(Server, Username, Pass)
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -477,6 +489,7 @@ Public Class Mydb
             myCommand.ExecuteNonQuery()
             myCommand.CommandText = "DROP Database " & dbName
             myCommand.ExecuteNonQuery()
+            myCommand.Connection.Close()
             Return True
         Catch ex As SqlException
             If ClassErrorMsg Then
@@ -506,7 +519,7 @@ Public Class Mydb
         Try
             sconn.Open()
         Catch ex As Exception
-
+            Throw
         End Try
 
         Return sconn

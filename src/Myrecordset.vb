@@ -63,11 +63,11 @@ Public Class MyTable
             First = First & PK & "[" & pkVal & "] ASC "
             PK = ","
         Next
-        First = First & ")WITH (PAD_INDEX  = " & pkValue(Int(PAD_INDEX))
-        First = First & ", STATISTICS_NORECOMPUTE  = " & pkValue(Int(STATISTICS_NORECOMPUTE))
-        First = First & ", IGNORE_DUP_KEY = " & pkValue(Int(IGNORE_DUP_KEY))
-        First = First & ", ALLOW_ROW_LOCKS  = " & pkValue(Int(ALLOW_ROW_LOCKS))
-        First = First & ", ALLOW_PAGE_LOCKS  = " & pkValue(Int(ALLOW_PAGE_LOCKS)) & ") ON [PRIMARY]"
+        First = First & ")WITH (PAD_INDEX  = " & pkValue(-CInt(PAD_INDEX))
+        First = First & ", STATISTICS_NORECOMPUTE  = " & pkValue(-CInt(STATISTICS_NORECOMPUTE))
+        First = First & ", IGNORE_DUP_KEY = " & pkValue(-CInt(IGNORE_DUP_KEY))
+        First = First & ", ALLOW_ROW_LOCKS  = " & pkValue(-CInt(ALLOW_ROW_LOCKS))
+        First = First & ", ALLOW_PAGE_LOCKS  = " & pkValue(-CInt(ALLOW_PAGE_LOCKS)) & ") ON [PRIMARY]"
         strPK = First
         AllColumns.Add(First)
 
@@ -120,7 +120,7 @@ Public Class Myrecordset
             Return CType(Bind.DataSource, DataTable)
         End Get
         Set(ByVal value As Data.DataTable)
-            If InStr(value.TableName, "er Join") <> 0 Then IsUpdateable = False
+            IsUpdateable = (InStr(value.TableName, "er Join") = 0)
             tblName = value.TableName
             Bind.DataSource = value
 
@@ -328,7 +328,7 @@ Public Class Myrecordset
             Dim rw As DataRowView
             rw = CType(Bind.Item(Bind.Count - 1), DataRowView)
             For Each mycol As DataColumn In dt.Columns
-                rw(mycol.ColumnName) = (IIf(mycol.DataType.Name = "String", "[Refresh]", 0))
+                rw(mycol.ColumnName) = (IIf(mycol.DataType.Name = "String", "[Refresh]", IIf(mycol.DataType.Name = "DateTime", DBNull.Value, 0)))
                 For Each getField As MyFields.Mystruct In myData.Getlist
                     If getField.MyField.ToUpper = mycol.ColumnName.ToUpper Then
                         rw(getField.MyField) = getField.MyValue

@@ -16,6 +16,7 @@ Public Class MydbTests
         Assert.True(IO.File.Exists(IO.Path.Combine(Folder, dbName & ".mdf")))
         Assert.False(db.CreateDatabase(dbName, Folder, Mydb.Collation.English))
         Assert.False(db.CreateDatabase("other" & dbName, IO.Path.Combine(Folder, "missing"), Mydb.Collation.English))
+        Assert.False(db.CreateDatabase("other" & dbName, Folder, Mydb.Collation.English, "127.0.0.1,1", "sa", "any")) 'no server there
     End Sub
 
     <Fact>
@@ -65,6 +66,8 @@ Public Class MydbTests
         Assert.Equal("2,3", Column(db.SelectFrom("person", "name", "", "2 and 3"), "nom"))
         Assert.False(db.IS_SQLSafe("1=1; DROP TABLE person"))
         Assert.Equal(0, db.SelectFrom("person", "*", "1=1; DELETE FROM person").Rows.Count)
+        Assert.False(db.IS_SQLSafe("1=1) update person set city = N'x' --"))
+        Assert.False(db.IS_SQLSafe("1=1; SELECT 1"))
     End Sub
 
     <Fact>

@@ -35,6 +35,13 @@ Public Class RecordsetTests
         Assert.Equal(2, rs.Count)
         Assert.Equal("Bob", rs.Field("name", 1))
         Assert.Equal("Ann,Bob", Column(db.SelectFrom("person"), "name"))
+        Dim t As New MyTable
+        t.AddColumn("id", SqlDbType.Int, True)
+        t.AddColumn("at", SqlDbType.DateTime)
+        Assert.True(db.CreateTable(dbName, "visit", t.Getlist))
+        rs.DataSource = db.SelectFrom("visit")
+        Assert.True(rs.AddNew(Fields("at", #1/2/2026#)))
+        Assert.Equal(1, db.SelectFrom("visit").Rows.Count)
     End Sub
 
     <Fact>
