@@ -579,7 +579,7 @@ Public Class Mydb
 
 #End Region
 
-#Region "820 Explode"
+#Region "Explode"
     Private Function Explode(ByRef MyArray As ArrayList, ByVal W As String) As String
 
         Dim tik As String = ""      'for ","
