@@ -421,18 +421,12 @@ Public Class Mydb
         myDataAdapter.SelectCommand = New SqlClient.SqlCommand
         myDataAdapter.SelectCommand.Connection = myConnection
 
-        Dim IssueTableName As String
-        Dim strSQL As String
-
         If myConnection.State <> ConnectionState.Open Then
             If ClassErrorMsg = True Then
                 MsgBox("Database is not connected .", MsgBoxStyle.Information)
             End If
             Return FieldsArray
         End If
-
-        IssueTableName = ""
-        strSQL = ""
 
         If Not (TableExist(tblName)) Then
             If ClassErrorMsg = True Then
@@ -506,8 +500,6 @@ Public Class Mydb
 
 #Region "Get Connection , Get Table Struct , Get PK"
     Private Function GetConnection(ByVal Server As String, ByVal Username As String, ByVal Pass As String) As SqlConnection
-        Dim myCommand As New SqlCommand
-
         Dim windowsAuth As String
         If Username = "" And Pass = "" Then
             windowsAuth = ";integrated security=true"
@@ -516,11 +508,7 @@ Public Class Mydb
         End If
 
         Dim sconn As New SqlClient.SqlConnection("server=" & Server & windowsAuth)
-        Try
-            sconn.Open()
-        Catch ex As Exception
-            Throw
-        End Try
+        sconn.Open()
 
         Return sconn
     End Function
