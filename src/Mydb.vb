@@ -622,7 +622,7 @@ Public Class Mydb
         Dim myDataAdapter As New SqlClient.SqlDataAdapter
         Dim myTable As New DataTable
         Dim FieldStr, Tic, Where, strGroupBy, Orderstr, AllCountSQL As String
-        Dim MySQL As New DataTable
+        Dim CountTable As New DataTable
         Dim FieldsNom As String
         Dim tblFirst As String = Split(tblName, " ")(0)     'a join's first table
 
@@ -730,8 +730,8 @@ Public Class Mydb
         Try
             If AllCountSQL <> "" Then
                 myDataAdapter.SelectCommand.CommandText = AllCountSQL
-                myDataAdapter.Fill(MySQL)
-                Allcount = MySQL.Rows(0).Item(0)
+                myDataAdapter.Fill(CountTable)
+                Allcount = CountTable.Rows(0).Item(0)
             End If
 
             myDataAdapter.SelectCommand.CommandText = FieldsNom
