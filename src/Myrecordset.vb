@@ -277,9 +277,9 @@ Public Class Myrecordset
         Debug.Print(currVal)
         found = Mdb.Update(tblName, myData, currVal)
         If found = True Then
-            For Each myFieldd As MyFields.Mystruct In myData.Getlist()
+            For Each item As MyFields.Mystruct In myData.Getlist()
 
-                rv(myFieldd.MyField) = myFieldd.MyValue
+                rv(item.MyField) = item.MyValue
 
 
             Next
@@ -308,9 +308,9 @@ Public Class Myrecordset
         Next
         found = Mdb.Update(tblName, Mf, currVal)
         If found = True Then
-            For Each myFieldd As MyFields.Mystruct In Mf.Getlist()
+            For Each item As MyFields.Mystruct In Mf.Getlist()
 
-                rv(myFieldd.MyField) = myFieldd.MyValue
+                rv(item.MyField) = item.MyValue
 
 
             Next
